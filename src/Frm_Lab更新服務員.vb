@@ -113,6 +113,7 @@ Public Class Frm_Lab更新服務員
                     NotifyIcon1.Text = "Lab更新服務員/下載更新中..."
                     Application.DoEvents()
                     My.Computer.Network.DownloadFile(NewFileDownloadPath, TempPath & DownLoadCompressFile, "", "", True, 100, True, UICancelOption.ThrowException)
+                    Timer1.Enabled = False
 
                     lbI.Add("下載完成，正在解壓縮檔案，請稍候。")
                     Me.Show()
@@ -168,6 +169,7 @@ Public Class Frm_Lab更新服務員
                         Shell((Replace(My.Application.Info.DirectoryPath.Trim & "\", "\\", "\")) & AppExeName)
                         NotifyIcon1.Text = "旭麗更新服務員"
                         Me.Close()
+                        Exit Sub
                     Else
                         Dim R_result As String
                         R_result = FileCopy(TempPath & AppExeName, PublicPath & AppExeName)
@@ -204,6 +206,7 @@ Public Class Frm_Lab更新服務員
 
         Catch ex As Exception
             Button2.Enabled = True
+            Timer1.Enabled = False
             Label1.Text = "更新並未完成。"
             Me.Show()
             MsgBox("例外狀況: " & Enterkey & ex.Message)
