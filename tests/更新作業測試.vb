@@ -9,7 +9,7 @@ Public Class 更新作業測試
     ReadOnly 程式資料夾 As String = 新資料夾(根, "app")
     ReadOnly 公共資料夾 As String = 新資料夾(根, "pub")
     ReadOnly 暫存資料夾 As String = 新資料夾(根, "tmp")
-    ReadOnly 網站 As String = 新資料夾(根, "site", "download", "Upinfo")
+    ReadOnly 網站 As String = 新資料夾(根, "site")
     ReadOnly 網址 As String
     ReadOnly 請求 As New Concurrent.ConcurrentQueue(Of String)
     ReadOnly 更新檔內容() As Byte
@@ -24,8 +24,7 @@ Public Class 更新作業測試
         埠.Start()
         網址 = "http://127.0.0.1:" & CType(埠.LocalEndpoint, Net.IPEndPoint).Port & "/"
         埠.Stop()
-        網站 = Path.Combine(根, "site")
-        File.WriteAllText(Path.Combine(網站, "download", "Upinfo", "PlateBlackName.tmp"), "過保固公司" & vbLf)
+        File.WriteAllText(Path.Combine(新資料夾(網站, "download", "Upinfo"), "PlateBlackName.tmp"), "過保固公司" & vbLf)
         File.WriteAllText(Path.Combine(網站, "list-new.txt"), "Lab,1.2.004," & 網址 & "update.gz" & vbLf)
         File.WriteAllText(Path.Combine(網站, "list-same.txt"), "Lab,1.2.003," & 網址 & "update.gz" & vbLf)
         File.WriteAllText(Path.Combine(網站, "list-missing.txt"), "Lab,1.2.004," & 網址 & "missing.gz" & vbLf)
