@@ -10,6 +10,7 @@ Public Class 更新作業測試
     ReadOnly 公共資料夾 As String = 新資料夾(根, "pub")
     ReadOnly 暫存資料夾 As String = 新資料夾(根, "tmp")
     ReadOnly 網站 As String = 新資料夾(根, "site")
+    ReadOnly 埠 As Integer
     ReadOnly 網址 As String
     ReadOnly 請求 As New Concurrent.ConcurrentQueue(Of String)
     ReadOnly 更新檔內容() As Byte
@@ -20,10 +21,11 @@ Public Class 更新作業測試
         Next
         '新版的主程式：與已安裝的內容不同，仍可執行。
         更新檔內容 = File.ReadAllBytes(Path.Combine(程式資料夾, "Lab.exe")).Concat(Text.Encoding.UTF8.GetBytes("新版")).ToArray
-        Dim 埠 As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        埠.Start()
-        網址 = "http://127.0.0.1:" & CType(埠.LocalEndpoint, Net.IPEndPoint).Port & "/"
-        埠.Stop()
+        Dim 空埠 As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        空埠.Start()
+        埠 = CType(空埠.LocalEndpoint, Net.IPEndPoint).Port
+        空埠.Stop()
+        網址 = "http://127.0.0.1:" & 埠 & "/"
         File.WriteAllText(Path.Combine(新資料夾(網站, "download", "Upinfo"), "PlateBlackName.tmp"), "過保固公司" & vbLf)
         File.WriteAllText(Path.Combine(網站, "list-new.txt"), "Lab,1.2.004," & 網址 & "update.gz" & vbLf)
         File.WriteAllText(Path.Combine(網站, "list-same.txt"), "Lab,1.2.003," & 網址 & "update.gz" & vbLf)
@@ -31,7 +33,7 @@ Public Class 更新作業測試
         Using 壓縮 As New Compression.GZipStream(File.Create(Path.Combine(網站, "update.gz")), Compression.CompressionMode.Compress)
             壓縮.Write(更新檔內容, 0, 更新檔內容.Length)
         End Using
-        Dim 伺服器 As Process = Process.Start(New ProcessStartInfo("mono", Path.Combine(輸出資料夾, "VendorSite.exe") & " " & New Uri(網址).Port & " " & 網站) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim 伺服器 As Process = Process.Start(New ProcessStartInfo("mono", Path.Combine(輸出資料夾, "VendorSite.exe") & " " & 埠 & " " & 網站) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         AddHandler 伺服器.OutputDataReceived, Sub(s, e) If e.Data IsNot Nothing Then 請求.Enqueue(e.Data)
         伺服器.BeginOutputReadLine()
         Assert.True(等待(Function() 可以連線()))
@@ -39,7 +41,7 @@ Public Class 更新作業測試
 
     Private Function 可以連線() As Boolean
         Try
-            Call New Net.Sockets.TcpClient("127.0.0.1", New Uri(網址).Port).Close()
+            Call New Net.Sockets.TcpClient("127.0.0.1", 埠).Close()
             Return True
         Catch ex As Net.Sockets.SocketException
             Return False
