@@ -96,12 +96,12 @@ Public Class Frm_Lab更新服務員
             解析記錄檔()
             DownLoadCompressFile = System.IO.Path.GetFileNameWithoutExtension(NewFileDownloadPath)
             VersionInfo1 = 取得應用程式版本號碼(ExeFilePathName)
-            If VersionInfo1 = "" Then
+            If VersionInfo1 = "" Or VersionInfo2 = "" Then
                 Beep()
                 lbI.Add("更新失敗，請連繫原廠。")
                 Exit Sub
             End If
-            If VersionInfo2 > VersionInfo1 Then
+            If New Version(VersionInfo2) > New Version(VersionInfo1) Then
                 lbI.Add("搜尋到有新版本。")
                 If MsgBox("有新版本是否下載? ", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                     Button2.Enabled = False
@@ -232,6 +232,7 @@ Public Class Frm_Lab更新服務員
                         VersionInfo2 = TxtArray(1).Trim
                         NewFileDownloadPath = TxtArray(2).Trim
                     Catch ex As Exception
+                        VersionInfo2 = ""
                         MsgBox("記錄檔內容錯誤。")
                         Me.Close()
                         Exit Sub

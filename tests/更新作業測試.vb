@@ -56,9 +56,10 @@ Public Class 更新作業測試
         執行("pkill", "-f " & 根)
     End Sub
 
-    <Fact>
-    Sub 新版本下載到公共資料夾()
-        啟動(公共資料夾 & "/", "list-new.txt", "範例公司")
+    <Theory, InlineData("1.2.004"), InlineData("1.10.000")>
+    Sub 新版本下載到公共資料夾(版本 As String)
+        File.WriteAllText(Path.Combine(網站, "list.txt"), "Lab," & 版本 & "," & 網址 & "update.gz" & vbLf)
+        啟動(公共資料夾 & "/", "list.txt", "範例公司")
         等視窗後按("旭麗更新服務員", "Return")
         等視窗後按("Yes", "Return")
         Dim 新檔 As String = Path.Combine(公共資料夾, "Lab.exe")
