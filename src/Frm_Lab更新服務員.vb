@@ -119,16 +119,16 @@ Public Class Frm_Lab更新服務員
                     Me.Show()
                     Me.Cursor = Cursors.WaitCursor
                     Application.DoEvents()
-                    Dim yyj As String = 解壓縮檔案(TempPath & DownLoadCompressFile, TempPath & AppExeName)
+                    Dim UnzipError As String = 解壓縮檔案(TempPath & DownLoadCompressFile, TempPath & AppExeName)
                     If System.IO.File.Exists(TempPath & DownLoadCompressFile) Then System.IO.File.Delete(TempPath & DownLoadCompressFile) '刪除暫存檔
                     Me.Cursor = Cursors.Default
-                    If yyj = "" Then
+                    If UnzipError = "" Then
                         lbI.Add("解壓完成。")
                         NotifyIcon1.Text = "旭麗更新服務員"
                         Me.Show()
                     Else
                         Beep() : Beep()
-                        lbI.Add("更新檔解壓縮失敗" & Enterkey & yyj & Enterkey & "請重新下載或是連繫原廠。")
+                        lbI.Add("更新檔解壓縮失敗" & Enterkey & UnzipError & Enterkey & "請重新下載或是連繫原廠。")
                         NotifyIcon1.Text = "旭麗更新服務員"
                         Me.Show()
                     End If
@@ -136,15 +136,15 @@ Public Class Frm_Lab更新服務員
                     My.Application.DoEvents()
                     '存入公用資料夾
                     If PublicPath.Trim = Replace(My.Application.Info.DirectoryPath.Trim & "\", "\\", "\") Then
-                        Dim intI As Integer
+                        Dim ProcessId As Integer
                         Do
-                            intI = Mod關閉執行中程式.ShowProcess(AppExeName1)
-                            If intI = 0 Then
+                            ProcessId = Mod關閉執行中程式.ShowProcess(AppExeName1)
+                            If ProcessId = 0 Then
                                 Exit Do
                             Else
                                 MsgBoxA("更新管理員偵測到有一個旭麗管理系統正在執行中，請先儲存您的工作並結束旭麗管理系統" & Enterkey & _
                              "直接按下確定鍵，由系統直接關閉並更新到新版本。", "訊息")
-                                Mod關閉執行中程式.CloseProcess(intI)
+                                Mod關閉執行中程式.CloseProcess(ProcessId)
                                 Application.DoEvents()
                             End If
                         Loop
@@ -294,18 +294,18 @@ Public Class Frm_Lab更新服務員
     ''' <returns>回傳版本號</returns>
     ''' <remarks></remarks>
     Public Function 取得應用程式版本號碼(ByVal FileName As String) As String
-        Dim YYJ As FileVersionInfo
+        Dim FileVersion As FileVersionInfo
         Try
-            YYJ = FileVersionInfo.GetVersionInfo(FileName)
+            FileVersion = FileVersionInfo.GetVersionInfo(FileName)
             Dim str_Ver As String = "000"
-            If YYJ.FilePrivatePart < 10 Then
-                str_Ver = "00" & YYJ.FilePrivatePart
-            ElseIf YYJ.FilePrivatePart < 100 Then
-                str_Ver = "0" & YYJ.FilePrivatePart
+            If FileVersion.FilePrivatePart < 10 Then
+                str_Ver = "00" & FileVersion.FilePrivatePart
+            ElseIf FileVersion.FilePrivatePart < 100 Then
+                str_Ver = "0" & FileVersion.FilePrivatePart
             Else
-                str_Ver = CStr(YYJ.FilePrivatePart)
+                str_Ver = CStr(FileVersion.FilePrivatePart)
             End If
-            Return YYJ.FileMajorPart & "." & YYJ.FileMinorPart & "." & str_Ver
+            Return FileVersion.FileMajorPart & "." & FileVersion.FileMinorPart & "." & str_Ver
         Catch ex As Exception
             MsgBoxA("無法取得系統版本號碼，程式可能不存在。" & vbNewLine & "錯誤訊息: " & ex.Message, "訊息")
             Return ""
