@@ -3,8 +3,8 @@ Imports Microsoft.VisualBasic.FileIO
 Public Class Frm_Lab更新服務員
     Dim DownloadUrl As String
     Dim destinationFileName As String
-    Dim VersionInfo1 As String = ""
-    Dim VersionInfo2 As String = ""
+    Dim InstalledVersion As String = ""
+    Dim LatestVersion As String = ""
     Dim NewFileDownloadPath As String = ""
     Dim DownLoadCompressFile As String
     Dim PublicPath As String = ""
@@ -16,7 +16,7 @@ Public Class Frm_Lab更新服務員
     Dim CompanyNameA As String
     Dim ProgramName As String
     Dim AppExeName As String
-    Dim AppExeName1 As String
+    Dim AppName As String
 
     Private Sub Frm_PWS更新服務員_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim InputString As String
@@ -37,7 +37,7 @@ Public Class Frm_Lab更新服務員
                 DownloadUrl = Parameter(1).Trim
                 CompanyNameA = Parameter(2).Trim
                 AppExeName = Parameter(3).Trim & ".exe"
-                AppExeName1 = Parameter(3).Trim
+                AppName = Parameter(3).Trim
             Catch ex As Exception
                 MsgBox("參數錯誤。")
                 Me.Close()
@@ -73,8 +73,8 @@ Public Class Frm_Lab更新服務員
         Dim lbI As ListBox.ObjectCollection = ListBox1.Items
         Try
             lbI.Clear()
-            VersionInfo2 = ""
-            VersionInfo1 = ""
+            LatestVersion = ""
+            InstalledVersion = ""
             Application.DoEvents()
             Dim client As New System.Net.WebClient()
             lbI.Add("請稍候，正在從網站上檢查更新版本。")
@@ -95,13 +95,13 @@ Public Class Frm_Lab更新服務員
             client.DownloadFile(DownloadUrl, destinationFileName)
             解析記錄檔()
             DownLoadCompressFile = System.IO.Path.GetFileNameWithoutExtension(NewFileDownloadPath)
-            VersionInfo1 = 取得應用程式版本號碼(ExeFilePathName)
-            If VersionInfo1 = "" Or VersionInfo2 = "" Then
+            InstalledVersion = 取得應用程式版本號碼(ExeFilePathName)
+            If InstalledVersion = "" Or LatestVersion = "" Then
                 Beep()
                 lbI.Add("更新失敗，請連繫原廠。")
                 Exit Sub
             End If
-            If New Version(VersionInfo2) > New Version(VersionInfo1) Then
+            If New Version(LatestVersion) > New Version(InstalledVersion) Then
                 lbI.Add("搜尋到有新版本。")
                 If MsgBox("有新版本是否下載? ", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                     Button2.Enabled = False
@@ -138,7 +138,7 @@ Public Class Frm_Lab更新服務員
                     If PublicPath.Trim = Replace(My.Application.Info.DirectoryPath.Trim & "\", "\\", "\") Then
                         Dim ProcessId As Integer
                         Do
-                            ProcessId = Mod關閉執行中程式.ShowProcess(AppExeName1)
+                            ProcessId = Mod關閉執行中程式.ShowProcess(AppName)
                             If ProcessId = 0 Then
                                 Exit Do
                             Else
@@ -229,10 +229,10 @@ Public Class Frm_Lab更新服務員
                     TxtArray = Split(Line, ",")
                     Try
                         ProgramName = TxtArray(0).Trim
-                        VersionInfo2 = TxtArray(1).Trim
+                        LatestVersion = TxtArray(1).Trim
                         NewFileDownloadPath = TxtArray(2).Trim
                     Catch ex As Exception
-                        VersionInfo2 = ""
+                        LatestVersion = ""
                         MsgBox("記錄檔內容錯誤。")
                         Me.Close()
                         Exit Sub
