@@ -68,7 +68,6 @@ Public Class Frm_Lab更新服務員
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub 下載更新()
-        Dim 結果 As Boolean = False
         Dim R_ErrorMessage As String = ""
         Dim lbI As ListBox.ObjectCollection = ListBox1.Items
         Try
@@ -222,7 +221,6 @@ Public Class Frm_Lab更新服務員
         Try
             Using reader As StreamReader = File.OpenText(destinationFileName)
                 Dim Line As String
-                Dim Cou As Integer = 0
                 Line = reader.ReadLine
                 Dim TxtArray() As String
                 Do Until Line Is Nothing
@@ -237,7 +235,6 @@ Public Class Frm_Lab更新服務員
                         Me.Close()
                         Exit Sub
                     End Try
-                    Cou = Cou + 1
                     Line = reader.ReadLine
                 Loop
             End Using
@@ -367,7 +364,6 @@ Public Class Frm_Lab更新服務員
         Cursor.Current = Cursors.WaitCursor
         Try
             Message = ""
-            Dim MyML530Part2 As Boolean = False
 
             Application.DoEvents() '使視窗可有效回應
             If (My.Computer.Network.IsAvailable) Then
